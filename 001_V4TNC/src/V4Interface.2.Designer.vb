@@ -1,0 +1,63 @@
+Partial Class V4Interface
+    Inherits System.Windows.Forms.Form
+
+    Friend WithEvents Label3 As System.Windows.Forms.Label
+    Friend WithEvents prgReceiveLevel As System.Windows.Forms.ProgressBar
+    Friend WithEvents Panel2 As System.Windows.Forms.Panel
+    Friend WithEvents Panel1 As System.Windows.Forms.Panel
+    Friend WithEvents Panel3 As System.Windows.Forms.Panel
+    Friend WithEvents Label17 As System.Windows.Forms.Label
+    Friend WithEvents lblOffset As System.Windows.Forms.Label
+    Friend WithEvents grpReceive As System.Windows.Forms.GroupBox
+    Friend WithEvents pnlWaterfall As System.Windows.Forms.Panel
+    Friend WithEvents tmrPoll As System.Windows.Forms.Timer
+    Friend WithEvents lblHighFreq As System.Windows.Forms.Label
+    Friend WithEvents lblLowFreq As System.Windows.Forms.Label
+    Friend WithEvents lblDisplay As System.Windows.Forms.Label
+    Friend WithEvents lblBusy As System.Windows.Forms.Label
+    Friend WithEvents lblScore As System.Windows.Forms.Label
+    Friend WithEvents objPTTCtrlPort As System.IO.Ports.SerialPort
+    Friend WithEvents ToolTip1 As System.Windows.Forms.ToolTip
+    Friend WithEvents tmrStartup As System.Windows.Forms.Timer
+    Friend WithEvents Label8 As System.Windows.Forms.Label
+    Friend WithEvents mnuUseFilter As System.Windows.Forms.MenuStrip
+    Friend WithEvents HelpToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents HideToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ContentsToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents AboutToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents BasicSetupToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents CloseToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents TestToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents pnlConstellation As System.Windows.Forms.Panel
+    Friend WithEvents lblCapture As System.Windows.Forms.Label
+    Friend WithEvents lblCaptureState As System.Windows.Forms.Label
+    Friend WithEvents lblTCP As System.Windows.Forms.Label
+    Friend WithEvents grpStatus As System.Windows.Forms.GroupBox
+    Friend WithEvents lblState As System.Windows.Forms.Label
+    Friend WithEvents Label14 As System.Windows.Forms.Label
+    Friend WithEvents lblRcvFrame As System.Windows.Forms.Label
+    Friend WithEvents lblPlayback As System.Windows.Forms.Label
+    Friend WithEvents lblXmt As System.Windows.Forms.Label
+    Friend WithEvents lblXmtFrame As System.Windows.Forms.Label
+    Friend WithEvents lblPlaybackState As System.Windows.Forms.Label
+    Friend WithEvents mnuSendCWID As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents Label5 As System.Windows.Forms.Label
+    Friend WithEvents nudSquelch As System.Windows.Forms.NumericUpDown
+    Friend WithEvents lblMode As System.Windows.Forms.Label
+    Friend WithEvents tmrRepeat As System.Windows.Forms.Timer
+    Friend WithEvents RegistrationToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents SendTwoToneToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents FECLoopBackToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents txtPTTLatency As System.Windows.Forms.ToolStripTextBox
+    Friend WithEvents txtOBQueue As System.Windows.Forms.ToolStripTextBox
+    Friend WithEvents mnuFilter As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents Ipdaemon1 As nsoftware.IPWorks.Ipdaemon
+    Friend WithEvents PlayWhiteNoiseToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents rdoOff As System.Windows.Forms.RadioButton
+    Friend WithEvents rdoSpectrum As System.Windows.Forms.RadioButton
+    Friend WithEvents rdoWaterfall As System.Windows.Forms.RadioButton
+
+    Public Event WMKey As WMKeyEventHandler
+    Public Event V4ReceivedData As V4ReceivedDataEventHandler
+    Public Event WMStatus As WMStatusEventHandler
+End Class
