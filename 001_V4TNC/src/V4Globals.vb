@@ -15,17 +15,22 @@ Public Module V4Globals
         IRSSync = 5
         Receiving = 6
         TransmitACK = 7
+        IRSWaitResidualIDF = 8
+        ISSWaitResidualIDF = 9
     End Enum
     Public Enum CaptureState
         OffLine
         WaitLeader
         FrameSync
         Receiving
+        WaitIRSProcess
+        WaitISSProcess
     End Enum
     Public Enum PlaybackState
         OffLine
         Idle
         TransmitFEC
+        LeaderSync_ISSWaitRunResidual
     End Enum
 
     Public enmRcvState As CaptureState = CaptureState.OffLine

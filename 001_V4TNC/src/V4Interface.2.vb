@@ -8,8 +8,6 @@ Imports Microsoft.DirectX.DirectSound
 Partial Public Class V4Interface
   Inherits System.Windows.Forms.Form
 
-  Private Const intNUMBERRECORDNOTIFICATIONS As Int32 = 32
-
   Private WithEvents objV4Protocol As V4Protocol
 
   Private Sub btnHide_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)

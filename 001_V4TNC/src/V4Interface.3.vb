@@ -457,12 +457,10 @@ Partial Public Class V4Interface
                             lblCaptureState.Text = y.Text
                             If V4CB.Mode = "ARQ" Then
                                 Select Case enmARQState
-                                    Case V4Globals.ARQState.IRSWaitLeader, V4Globals.ARQState.IRSDecodeLeader, _
-                                         V4Globals.ARQState.IRSDecodeControlChar, V4Globals.ARQState.IRSDecodeSessionID
+                                    Case V4Globals.ARQState.IRSWaitLeader, V4Globals.ARQState.IRSSync
                                         lblPlaybackState.Text = "IRS"
                                         lblPlaybackState.BackColor = Color.LightGreen
-                                    Case V4Globals.ARQState.ISSWaitLeader, V4Globals.ARQState.ISSSynchronize, _
-                                         V4Globals.ARQState.ISSDecodeSessionID
+                                    Case V4Globals.ARQState.ISSWaitLeader, V4Globals.ARQState.ISSSync
                                         lblPlaybackState.Text = "ISS"
                                         lblPlaybackState.BackColor = Color.LightSalmon
                                 End Select

@@ -27,6 +27,7 @@ Partial Public Class V4Interface
         objRH = New RegistrationHelper
         bufPlayback = Nothing
         cllCaptureDevices = New CaptureDevicesCollection
+        cllPlaybackDevices = New DevicesCollection
         devSelectedPlaybackDevice = New Device
         objApplicationNotify = Nothing
         objCapture = Nothing

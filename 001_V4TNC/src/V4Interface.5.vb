@@ -572,10 +572,10 @@ Partial Public Class V4Interface
             ' IRS-side states resend the acknowledgement and ISS-side states resend the ARQ frame.
             ' Other states replay the last sound without changing state.
             Select Case V4Globals.enmARQState
-                Case ARQState.IRSSentARQ, ARQState.IRSSentConReq, ARQState.IRSDoneTraining, ARQState.GetResponse
+                Case ARQState.IRSWaitLeader, ARQState.IRSSync
                     objV4Protocol.SetARQState(ARQState.TransmitACK, "tmrRepeat.Tick1")
 
-                Case ARQState.ISSSentLeader, ARQState.ISSSendingData, ARQState.ISSSentEndofData
+                Case ARQState.ISSWaitLeader, ARQState.ISSSync
                     objV4Protocol.SetARQState(ARQState.TransmitARQ, "tmrRepeat.Tick2")
 
             End Select

@@ -59,6 +59,9 @@ Partial Public Class V4Interface
     Private intLoopCount As Integer
     Private intPTTOnCount As Integer
     Private intPTTOffCount As Integer
+    Private intPollTickCount As Integer
+    Private dttLastRCVFrameDisplay As Date
+    Private blnRcvFrameBlanked As Boolean
     Private dblPTTOnLevelSum As Double
     Private dblPTTOffLevelSum As Double
     Private Const intNUMBERRECORDNOTIFICATIONS As Integer = 32

@@ -570,6 +570,24 @@ Public Class V4Port
 
     End Sub
 
+    ''' <summary>
+    ''' Like SendCommand, but the bytes go as they are to the data connection, and are dropped when
+    ''' no data client is connected.
+    ''' </summary>
+    Public Sub SendData(ByVal bytData() As Byte)
+
+        If Not strTCPDataConnectionID = "" Then
+            Try
+
+                objTCPData.Send(strTCPDataConnectionID, bytData)
+
+            Catch
+                V4Logs.Exception("[V4Port.SendData] Err:" & Err.Number.ToString & " " & Err.Description)
+            End Try
+        End If
+
+    End Sub
+
 #End Region
 
 End Class
