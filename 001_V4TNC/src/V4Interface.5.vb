@@ -717,7 +717,7 @@ Partial Public Class V4Interface
 
         sngMean /= sngOutput.Length
 
-        objWave.WriteFloatingRIFF("C:\V4Chat\Wav\Noise.wav", 12000, 16, sngOutput)
+        objWave.WriteFloatingRIFF(strWavDirectory & "Noise.wav", 12000, 16, sngOutput)
 
     End Sub
 

@@ -63,7 +63,7 @@ Public Class SecondaryBuffer
         ' Linear interpolation to the air's rate.
         ReDim dblSamples(CInt(CLng(shoWave.Length) * Air.SampleRate \ intRate) - 1)
         For intI As Integer = 0 To dblSamples.Length - 1
-            Dim dblPosition As Double = intI * intRate / Air.SampleRate
+            Dim dblPosition As Double = CDbl(intI) * intRate / Air.SampleRate
             Dim intBefore As Integer = CInt(Math.Floor(dblPosition))
             Dim intAfter As Integer = Math.Min(intBefore + 1, shoWave.Length - 1)
             dblSamples(intI) = shoWave(intBefore) + (dblPosition - intBefore) * (CInt(shoWave(intAfter)) - shoWave(intBefore))

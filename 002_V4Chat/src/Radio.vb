@@ -1,0 +1,6 @@
+''' <summary>
+''' The Radio Setup dialog: OK or Cancel.
+''' </summary>
+Public Class Radio
+
+End Class
