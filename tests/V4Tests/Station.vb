@@ -12,6 +12,7 @@ Public Class Station
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath, "v4test-" & Guid.NewGuid.ToString("N"))
     Public ReadOnly Port As Integer
     Public ReadOnly IniPath As String
+    Private ReadOnly strAirFolder As String
     Private ReadOnly objProcess As Process
     Private ReadOnly queAnswers As New Concurrent.BlockingCollection(Of String)
     Private objControl As TcpClient
@@ -26,6 +27,7 @@ Public Class Station
     ''' </summary>
     Public Sub New(ByVal strProgram As String, ByVal strAir As String, Optional ByVal strIni As String = "")
         Directory.CreateDirectory(Folder)
+        strAirFolder = strAir
         For Each strFile As String In Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory)
             If strFile.EndsWith(".dll") Or strFile.Contains(".exe") Then File.Copy(strFile, Path.Combine(Folder, Path.GetFileName(strFile)))
         Next
@@ -275,10 +277,12 @@ Public Class Station
         If objData IsNot Nothing Then objData.Close()
         If Not objProcess.HasExited Then objProcess.Kill()
         objProcess.WaitForExit(5000)
-        Try
-            Directory.Delete(Folder, True)
-        Catch ex As IOException
-        End Try
+        For Each strUsed As String In {Folder, strAirFolder}
+            Try
+                Directory.Delete(strUsed, True)
+            Catch ex As IOException
+            End Try
+        Next
     End Sub
 
 End Class
