@@ -51,6 +51,11 @@ Module Driver
         Loop
         If strWords(0) = "click" Then
             Dim objItem As Object = frmMain.Invoke(Function() Find(strWords(1)))
+            ' A button takes clicks only once its dialog is on the screen.
+            Dim ctlButton As Control = TryCast(objItem, Control)
+            Do Until ctlButton Is Nothing OrElse CBool(frmMain.Invoke(Function() ctlButton.CanSelect))
+                Threading.Thread.Sleep(100)
+            Loop
             frmMain.BeginInvoke(Sub() CallByName(objItem, "PerformClick", CallType.Method))
             Return "ok"
         End If

@@ -34,9 +34,10 @@ Public Class Station
         IniPath = Path.Combine(Folder, If(strProgram.Contains("Chat"), "V4 Chat.ini", "V4 TNC.ini"))
         If strIni <> "" Then File.WriteAllText(IniPath, strIni)
 
+        ' Basic Setup takes control ports up to 32767 only.
         Dim objRandom As New Random
         Do
-            Port = 2 * objRandom.Next(10000, 30000)
+            Port = 2 * objRandom.Next(5000, 16000)
         Loop Until PortFree(Port) And PortFree(Port + 1)
 
         Dim objStart As New ProcessStartInfo("mono", """" & Path.Combine(Folder, strProgram & ".exe") & """ 127.0.0.1 " & Port.ToString)

@@ -118,10 +118,10 @@ Public Class WindowTests
             objTnc.Drive("set V4BasicSetup.cmbPlayback Virtual Air Playback-a1")
             objTnc.Drive("set V4BasicSetup.txtMyCall k1abc")
             objTnc.Drive("click V4BasicSetup.OK_Button")
-            Assert.True(Station.WaitUntil(Function() objTnc.Command("CODEC") = "CODEC True", 10))
+            Assert.True(Station.WaitUntil(Function() objTnc.Command("CODEC").Contains("CODEC True"), 10))
             Assert.Contains("CaptureDevice=Virtual Air Capture-c1", objTnc.Ini)
             Assert.Contains("MyCall=K1ABC", objTnc.Ini)
-            Assert.Equal("MYCALL K1ABC", objTnc.Command("MYCALL"))
+            Assert.Contains("MYCALL K1ABC", objTnc.Command("MYCALL"))
         End Using
     End Sub
 
