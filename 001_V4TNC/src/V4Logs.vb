@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' Appends time-stamped lines to the debug and exception logs in the Logs folder beside the
 ''' program, one file of each per UTC day and program.

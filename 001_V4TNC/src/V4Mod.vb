@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' Makes the V4 audio: 4-FSK data frames and ACK, NAK and IDL frames, each behind an AM leader, the
 ''' CW ID and the two tone test. Every wave replaces memWaveStream as a mono 16-bit RIFF file with

@@ -1,5 +1,3 @@
-Imports System.IO
-
 ''' <summary>
 ''' Writes mono 16-bit PCM RIFF (.wav) files.
 ''' </summary>

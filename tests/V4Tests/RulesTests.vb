@@ -1,5 +1,3 @@
-Imports V4_TNC
-
 ''' <summary>
 ''' The coding rules the links rest on, through V4 TNC's own classes.
 ''' </summary>
