@@ -2,7 +2,7 @@
 ''' Test driver: starts the program through its own entry point, with this process's command line,
 ''' and carries out commands read from standard input on the program's UI thread, as a person at
 ''' the screen would. Each command is answered by one line that starts with "=> ":
-'''   forms                the open forms as Name:Text, separated by "|"
+'''   forms                the forms on the screen as Name:Text, separated by "|"
 '''   click Form.Item      clicks a button or menu item, without waiting for a dialog it opens
 '''   get Form.Item        the item's Text, Checked, Value, Enabled and Items; "get Form" gives the
 '''                        form's Text, Visible and WindowState
@@ -76,7 +76,7 @@ Module Driver
             Case "forms"
                 Dim lstForms As New List(Of String)
                 For Each frmOpen As Form In OpenForms()
-                    lstForms.Add(FormName(frmOpen) & ":" & frmOpen.Text)
+                    If frmOpen.Visible Then lstForms.Add(FormName(frmOpen) & ":" & frmOpen.Text)
                 Next
                 Return String.Join("|", lstForms)
             Case "get"
