@@ -71,14 +71,17 @@ Public Class V4Demod
     ''' Looks for the AM leader in the 4096 samples from intPtr, wrapping in the ring. It sets
     ''' dblPilotBin to the strongest tone within ±V4CB.Tuning Hz of 1500 Hz (a fractional bin), and
     ''' intPtrSymbol to the first symbol boundary at or after intPtr, where the leader's envelope
-    ''' falls to zero. It returns 5000 × (pilot share of the energy)² × (envelope depth)²: about 200
-    ''' for a clean leader filling the window, below 1 for noise, silence, data or steady tones. It
+    ''' falls to zero. It returns 5000 × (pilot share of the energy)² × (envelope depth)² × (weakest
+    ''' quarter's share of the strongest's energy): about 200 for a clean leader filling the window,
+    ''' below 1 for noise, silence, data or steady tones, or a window that starts before the leader. It
     ''' also keeps V4Globals.intBusy at 3 while a tone stands out in the band, and lets it fall by one
     ''' a call otherwise.
     ''' </summary>
     Public Function SearchForAMLeader47B2(ByVal dblRing() As Double, ByVal intPtr As Integer, ByRef dblPilotBin As Double, ByRef intPtrSymbol As Integer) As Double
 
         Dim dblEnergy As Double = 0
+        ' The energy of each of the window's four symbol-long quarters.
+        Dim dblQuarter(3) As Double
         ' The 46.875 Hz component of the squared signal: the leader's envelope.
         Dim dblEnvelopeRe As Double = 0
         Dim dblEnvelopeIm As Double = 0
@@ -89,6 +92,7 @@ Public Class V4Demod
         For intN As Integer = 0 To intLeaderWindow - 1
             Dim dblX As Double = dblRing((intPtr + intN) Mod dblRing.Length)
             dblEnergy += dblX * dblX
+            dblQuarter(intN \ intSymbolSamples) += dblX * dblX
             dblEnvelopeRe += dblX * dblX * dblCos(intN Mod intSymbolSamples)
             dblEnvelopeIm -= dblX * dblX * dblSin(intN Mod intSymbolSamples)
             dblMixRe(intN \ 16) += dblX * dblCos((32 * intN) Mod intSymbolSamples)
@@ -130,6 +134,10 @@ Public Class V4Demod
         Dim dblConcentration As Double = dblPower(intBest) / (intLeaderWindow * dblEnergy)
         ' 0.5 for the leader's envelope; near 0 for constant-envelope signals.
         Dim dblDepth As Double = Math.Sqrt(dblEnvelopeRe ^ 2 + dblEnvelopeIm ^ 2) / dblEnergy
+        ' Near 1 when the leader fills the window, as each quarter then holds one whole envelope
+        ' cycle; near 0 when the first quarter comes before the leader, where the first boundary at
+        ' or after intPtr would fall before the leader starts.
+        Dim dblFill As Double = dblQuarter.Min / Math.Max(dblQuarter.Max, Double.Epsilon)
 
         If dblConcentration > 0.05 Then
             V4Globals.intBusy = 3
@@ -142,7 +150,7 @@ Public Class V4Demod
         Dim intBoundary As Integer = CInt(intSymbolSamples * (Math.PI - Math.Atan2(dblEnvelopeIm, dblEnvelopeRe)) / (2 * Math.PI)) Mod intSymbolSamples
         intPtrSymbol = (intPtr + intBoundary) Mod dblRing.Length
 
-        Return 5000 * dblConcentration ^ 2 * dblDepth ^ 2
+        Return 5000 * dblConcentration ^ 2 * dblDepth ^ 2 * dblFill
 
     End Function
 

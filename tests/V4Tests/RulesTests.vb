@@ -22,6 +22,24 @@ Public Class RulesTests
     End Sub
 
     <Fact>
+    Public Sub LeaderSearchTimesALeaderThatFillsItsWindowOnly()
+        V4Globals.V4CB.Tuning = 100
+        ' Quiet, then from sample 2000 the AM leader: 1500 Hz falling to zero every 1024 samples.
+        Dim dblRing(8191) As Double
+        For intN As Integer = 2000 To 8191
+            dblRing(intN) = 10000 * Math.Abs(Math.Sin(Math.PI * (intN - 2000) / 1024)) * Math.Sin(2 * Math.PI * 1500 * intN / 48000)
+        Next
+        Dim objDemod As New V4Demod
+        Dim dblBin As Double
+        Dim intSymbol As Integer
+        ' A window starting over a symbol before the leader would time symbols ahead of it.
+        Assert.True(objDemod.SearchForAMLeader47B2(dblRing, 500, dblBin, intSymbol) < 1)
+        Assert.True(objDemod.SearchForAMLeader47B2(dblRing, 2300, dblBin, intSymbol) > 10 ^ 1.8)
+        Assert.InRange(intSymbol, 3024 - 32, 3024 + 32)
+        Assert.InRange(dblBin, 31.9, 32.1)
+    End Sub
+
+    <Fact>
     Public Sub SevenBitPackingAndInterleavingRoundTrip()
         Dim objCoder As New V4EncodeDecode
         Dim bytText() As Byte = V4Globals.GetBytes("K1ABC: 7-bit ok!")
