@@ -35,7 +35,6 @@ End Structure
 ''' A sound to play: a RIFF wave of 16-bit mono PCM at any rate, converted to the air's 48 kHz.
 ''' </summary>
 Public Class SecondaryBuffer
-    Implements IDisposable
 
     ''' <summary>
     ''' Attenuation in hundredths of a dB: 0 is full level, -2000 is a tenth of the amplitude.
@@ -89,9 +88,6 @@ Public Class SecondaryBuffer
             Return New BufferStatus With {.Playing = Air.Clock < lngEnd}
         End Get
     End Property
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-    End Sub
 End Class
 
 ''' <summary>

@@ -3,14 +3,11 @@
 ' captures from, the same "air" (see Air.vb).
 
 Public Enum CooperativeLevel
-    Normal = 1
     Priority = 2
-    WritePrimary = 3
 End Enum
 
 <Flags>
 Public Enum BufferDescriptionFlags
-    None = 0
     ControlVolume = &H80
     GlobalFocus = &H8000
 End Enum
