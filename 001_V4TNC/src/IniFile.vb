@@ -78,9 +78,9 @@ Public Class IniFile
                             strSection = strLine
                         Else
                             Dim sep() As String = New String() {"="}
-                            Dim strArray() As String = strLine.Split(sep, StringSplitOptions.None)
-                            ' A value that itself contains "=" splits into three or more parts, so
-                            ' that line is skipped.
+                            ' Only the first "=" splits, so a value may itself contain "="; a line
+                            ' without one is skipped.
+                            Dim strArray() As String = strLine.Split(sep, 2, StringSplitOptions.None)
                             If strArray.Length = 2 Then
                                 strArray(0) = strArray(0).Trim
                                 strArray(1) = strArray(1).Trim

@@ -12,11 +12,10 @@ Public Class V4BasicSetup
     Private Sub OK_Button_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles OK_Button.Click
 
 
-        Dim shoInputPort As Short
+        Dim shoInputPort As UShort
         Try
-            ' Parsing as Short rejects blank or non-numeric text and any value outside -32768 to
-            ' 32767.
-            shoInputPort = CType(Me.txtTCIPControl.Text.Trim, Short)
+            ' Parsing as UShort rejects blank or non-numeric text and any value outside 0 to 65535.
+            shoInputPort = CType(Me.txtTCIPControl.Text.Trim, UShort)
         Catch
             MsgBox("TCPIP Control port must be an integer < 65536!", MsgBoxStyle.Exclamation, "Invalid TCP Control Port number!")
             Exit Sub

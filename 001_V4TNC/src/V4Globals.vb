@@ -505,8 +505,12 @@ Public Module V4Globals
     ''' </summary>
     Public Sub ClearOBQueue()
 
-        DequeueOutboundPending()
-        ReDim bytOB(-1)
+        ' Under objbytOBLock, so a DequeueOutboundPending on another thread never copies into a
+        ' buffer replaced halfway.
+        SyncLock objbytOBLock
+            DequeueOutboundPending()
+            ReDim bytOB(-1)
+        End SyncLock
 
         Dim objStatus As V4Globals.Status
 

@@ -181,6 +181,7 @@ Partial Public Class V4Interface
       End If
 
       ' Create the bitmap for the Waterfall    
+      If graFrequency IsNot Nothing Then graFrequency.Dispose()
       graFrequency = pnlWaterfall.CreateGraphics
       graFrequency.Clear(Color)
 
@@ -402,6 +403,7 @@ Partial Public Class V4Interface
               ' If no rise is seen within 1000 ms of PTT release, the measurement is reported as
               ' timed out and sampling stops.
               If Now.Subtract(dttPTTRelease).TotalMilliseconds > 1000 Then
+                stsCaptureStatus.ControlName = "PTTLatency"
                 stsCaptureStatus.Text = "Timeout on T>R Latency Neasurement"
                 stsCaptureStatus.BackColor = Color.LightSalmon
                 queTNCStatus.Enqueue(stsCaptureStatus)

@@ -113,6 +113,7 @@ Partial Public Class V4Interface
                 End If
             Next
 
+            If bmpNewSpectrum IsNot Nothing Then bmpNewSpectrum.Dispose()
             bmpNewSpectrum = New Bitmap(bmpSpectrum.Width, bmpSpectrum.Height)
 
             ' intWaterfallRow is the newest row in a circular bitmap. Rows from it to the bottom
@@ -282,7 +283,7 @@ Partial Public Class V4Interface
         Else
             'Command line: host address and TCP control port
             strCommandLine = Command.Split(" "c)
-            If strCommandLine.Length = 2 AndAlso IsNumeric(strCommandLine(1).Trim) AndAlso (CInt(strCommandLine(1).Trim) >= 0 And CInt(strCommandLine(1).Trim) < 65534) Then
+            If strCommandLine.Length = 2 AndAlso IsNumeric(strCommandLine(1).Trim) AndAlso (CInt(strCommandLine(1).Trim) >= 0 And CInt(strCommandLine(1).Trim) < 65535) Then
                 V4CB.HostAddress = strCommandLine(0).Trim
                 V4CB.TCPControlPort = CInt(strCommandLine(1).Trim)
             Else

@@ -99,6 +99,8 @@ Partial Public Class V4Interface
                         ' Each 16-bit mono sample is 2 bytes, so BlockAlign is 1 * (16 / 8) = 2
                         ' and the rate is 48000 * 2 = 96000 bytes per second.
                         objApplicationNotify = Nothing
+                        ' A capture buffer from an earlier start is stopped and released first.
+                        If Not IsNothing(objCapture) Then objCapture.Stop() : objCapture.Dispose()
                         objCapture = Nothing
 
                         '  ------- Determine buffer and notification sizes.

@@ -99,6 +99,7 @@ Partial Public Class V4Interface
 
             ' Create Instructions for Plotting Real Graph
             ' This removes the previous values on the screen
+            If bmpNewSpectrum IsNot Nothing Then bmpNewSpectrum.Dispose()
             bmpNewSpectrum = New Bitmap(bmpSpectrum.Width, bmpSpectrum.Height)
             For intCurrentPoint = 0 To dblFFTPoint.Length - 1
 

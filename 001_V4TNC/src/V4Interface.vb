@@ -99,10 +99,10 @@ Partial Public Class V4Interface
     Private thrNotify As Thread
 
     Public Declare Function BitBlt Lib "gdi32" ( _
-      ByVal hDestDC As Long, ByVal x As Long, ByVal y As Long, _
-      ByVal nWidth As Long, ByVal nHeight As Long, ByVal hSrcDC As Long, _
-      ByVal xSrc As Long, ByVal ySrc As Long, _
-      ByVal dwRop As Long) As Long
+      ByVal hDestDC As IntPtr, ByVal x As Integer, ByVal y As Integer, _
+      ByVal nWidth As Integer, ByVal nHeight As Integer, ByVal hSrcDC As IntPtr, _
+      ByVal xSrc As Integer, ByVal ySrc As Integer, _
+      ByVal dwRop As Integer) As Boolean
 
     'Form overrides dispose to clean up the component list.
     <System.Diagnostics.DebuggerNonUserCode()> _

@@ -82,6 +82,8 @@ Public Class V4Port
 
     Private Sub objTCPControl_OnDisconnected(ByVal sender As Object, ByVal e As nsoftware.IPWorks.IpdaemonDisconnectedEventArgs) Handles objTCPControl.OnDisconnected
 
+        ' An earlier control client leaving does not end the session of the current one.
+        If e.ConnectionId <> strTCPControlConnectionID Then Exit Sub
         strTCPControlConnectionID = ""
         ' Linger off lets Shutdown drop the data client at once instead of waiting for pending
         ' data. Together with the flag below, no data link outlives the control link.
@@ -241,9 +243,8 @@ Public Class V4Port
 
                 If Not strOperand = "" Then
 
-                    ' Only zero is accepted, and it clears the outbound buffer. CInt rounds, so
-                    ' "0.4" also clears.
-                    If IsNumeric(strOperand) AndAlso CInt(strOperand) = 0 Then
+                    ' Only zero is accepted, and it clears the outbound buffer.
+                    If IsNumeric(strOperand) AndAlso CDbl(strOperand) = 0 Then
 
                         SyncLock objbytOBLock
                             ' Replaced under objbytOBLock, the lock guarding bytOB.
@@ -340,7 +341,7 @@ Public Class V4Port
             Case "DRIVELEVEL"
 
                 If Not strOperand = "" Then
-                    If IsNumeric(strOperand) AndAlso (CInt(strOperand) >= 0 And CInt(strOperand) <= 100) Then
+                    If IsNumeric(strOperand) AndAlso (CDbl(strOperand) >= 0 And CDbl(strOperand) <= 100) Then
                         V4CB.DriveLevel = CInt(strOperand)
                     Else
                         SendCommand("FAULT Invalid parameter (" & strCommand & ")")
@@ -353,7 +354,7 @@ Public Class V4Port
 
                 If Not strOperand = "" Then
                     ' Only 7 or 8 are accepted, and each sets its own intMaxSym47 limit.
-                    If IsNumeric(strOperand) AndAlso (CInt(strOperand) = 7 Or CInt(strOperand) = 8) Then
+                    If IsNumeric(strOperand) AndAlso (CDbl(strOperand) = 7 Or CDbl(strOperand) = 8) Then
                         V4CB.Encoding = CInt(strOperand)
                         If V4CB.Encoding = 7 Then
                             intMaxSym47 = 126
@@ -469,7 +470,7 @@ Public Class V4Port
             Case "SQUELCH"
 
                 If Not strOperand = "" Then
-                    If IsNumeric(strOperand) AndAlso (CInt(strOperand) >= 1 And CInt(strOperand) <= 10) Then
+                    If IsNumeric(strOperand) AndAlso (CDbl(strOperand) >= 1 And CDbl(strOperand) <= 10) Then
 
                         ' The value is passed through the status queue and not written to
                         ' V4CB.Squelch here, which is what the query reads.
@@ -487,7 +488,7 @@ Public Class V4Port
             Case "TIMEOUT"
 
                 If Not strOperand = "" Then
-                    If IsNumeric(strOperand) AndAlso (CInt(strOperand) >= 30 And CInt(strOperand) <= 180) Then
+                    If IsNumeric(strOperand) AndAlso (CDbl(strOperand) >= 30 And CDbl(strOperand) <= 180) Then
                         V4CB.ARQTimeout = CInt(strOperand)
                     Else
                         SendCommand("FAULT Invalid parameter (" & strCommand & ")")
@@ -499,7 +500,7 @@ Public Class V4Port
             Case "TUNING"
                 ' Tuning level is in 10Hz increments
                 If Not strOperand = "" Then
-                    If IsNumeric(strOperand) AndAlso (CInt(strOperand) >= 20 And CInt(strOperand) <= 200) Then
+                    If IsNumeric(strOperand) AndAlso (CDbl(strOperand) >= 20 And CDbl(strOperand) <= 200) Then
                         ' The operand is rounded to the nearest 10 with Math.Round, which rounds
                         ' halves to even: 123 gives 120, 25 gives 20, 35 gives 40.
                         V4CB.Tuning = 10 * CInt(Math.Round(CInt(strOperand) / 10))

@@ -259,6 +259,9 @@ Public Class V4Protocol
                 End If
 
                 For intItrace = 1 To intSymbolsToProcess
+                    ' A state change partway (an ACK, a finished frame) leaves the rest of the
+                    ' batch to the leader search: it is no longer this frame's symbols.
+                    If Not (Not V4Globals.V4CB.Mode = "ARQ" And (V4Globals.enmRcvState = V4Globals.CaptureState.FrameSync Or V4Globals.enmRcvState = V4Globals.CaptureState.Receiving) Or ((V4Globals.V4CB.Mode = "ARQ" And (V4Globals.enmARQState = V4Globals.ARQState.ISSSync Or V4Globals.enmARQState = V4Globals.ARQState.IRSSync Or V4Globals.enmARQState = V4Globals.ARQState.Receiving)))) Then Exit For
                     ProcessSymbol(dblSamplesInProcess, intPtrSymbol)
                     'Track our leader search to the last symbol processed in support of the
                     'process of not searching for a leader while we are processing symbols.
@@ -1582,10 +1585,9 @@ Public Class V4Protocol
         ' Noise is the mean of the non-peak bins, floored at one hundred-thousandth of the peak,
         ' so zero noise bins beside a nonzero peak do not divide by zero. Needs at least two bins.
         dblAvgNoise = Math.Max((dblTotalEnergy - dblPeakPower) / (dblFreq.Length - 1), dblPeakPower / 100000)
-        ' Math.Log is the natural logarithm. The ratio is floored at 0.01, so the result never
-        ' falls below about -92.1. With bins 100, 1, 1, 1: noise is 1, the ratio is 99 / 4 =
-        ' 24.75, and the result is about 64.2.
-        Return 20 * Math.Log(Math.Max((dblPeakPower - dblAvgNoise) / (dblFreq.Length * dblAvgNoise), 0.01))
+        ' The ratio is floored at 0.01, so the result never falls below -40. With bins 100, 1,
+        ' 1, 1: noise is 1, the ratio is 99 / 4 = 24.75, and the result is about 27.9.
+        Return 20 * Math.Log10(Math.Max((dblPeakPower - dblAvgNoise) / (dblFreq.Length * dblAvgNoise), 0.01))
     End Function
 
     Private Sub DebugCaptureSamplesToWavFile(ByVal strFilename As String)

@@ -133,6 +133,7 @@ Public Class V4ChatSetup
             objRadio = New Radio
 
         End If
+        frmRadio.Dispose()
 
     End Sub
 

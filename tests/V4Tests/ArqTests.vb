@@ -18,6 +18,8 @@ Public Class ArqTests
             objB.Send("Reply from B to A." & vbCrLf)
             Assert.True(objA.WaitForData("W2XYZ: Reply from B to A." & vbCrLf, ChrW(0), 60))
             objA.Command("ARQEND")
+            ' The average S/N in dB stays within what 16-bit audio can carry, about 96 dB.
+            Assert.InRange(CDbl(objB.WaitFor("AVGSN", 30).Substring(6)), 0, 96)
             Assert.NotNull(objB.WaitFor("DISCONNECTED", 30))
             Assert.NotNull(objA.WaitFor("DISCONNECTED", 20))
         End Using

@@ -8,7 +8,8 @@ Public Class ChatTests
         Dim strIni As String
         Using objChat As New Station("V4 Chat Driver", HostTests.NewAir)
             objChat.DriveUntil("forms", "V4ChatSetup", 20)
-            Assert.EndsWith("Items=Virtual Air Capture-c1", objChat.Drive("get V4ChatSetup.cmbCapture"))
+            ' Mono may show the window a moment before its Load has filled it.
+            Assert.EndsWith("Items=Virtual Air Capture-c1", objChat.DriveUntil("get V4ChatSetup.cmbCapture", "Capture-c1", 10))
             Assert.EndsWith("Items=Virtual Air Playback-a1", objChat.Drive("get V4ChatSetup.cmbPlayback"))
             Assert.Contains("Text=8511", objChat.Drive("get V4ChatSetup.txtDataPort"))
             For Each strSet As String In {"txtCall k1abc", "txtGridSquare fn42", "cmbCapture Virtual Air Capture-c1", "cmbPlayback Virtual Air Playback-a1",
@@ -25,7 +26,7 @@ Public Class ChatTests
         Next
         Using objChat As New Station("V4 Chat Driver", HostTests.NewAir, strIni)
             objChat.DriveUntil("forms", "V4ChatSetup", 20)
-            Assert.Contains("Text=K1ABC", objChat.Drive("get V4ChatSetup.txtCall"))
+            Assert.Contains("Text=K1ABC", objChat.DriveUntil("get V4ChatSetup.txtCall", "K1ABC", 10))
             Assert.Contains("Value=8600", objChat.Drive("get V4ChatSetup.nudCommandPort"))
             Assert.Contains("Text=8601", objChat.Drive("get V4ChatSetup.txtDataPort"))
             Assert.Contains("Text=Virtual Air Playback-a1", objChat.Drive("get V4ChatSetup.cmbPlayback"))

@@ -82,8 +82,18 @@ Public Class HostTests
             Assert.Equal("BUFFER 6", objTnc.Command("BUFFER"))
             Assert.Equal("", objTnc.Command("BUFFER 0"))
             Assert.Equal("BUFFER 0", objTnc.Command("BUFFER"))
-            ' Once the host has left the control port, a data client is closed at once.
-            objTnc.Hangup()
+            ' A second host takes the control port over; the first one leaving does not end its session.
+            Using objSecond As New TcpClient("127.0.0.1", objTnc.Port)
+                objSecond.ReceiveTimeout = 5000
+                Dim bytAnswer(99) As Byte
+                Thread.Sleep(500)
+                objTnc.Hangup()
+                Thread.Sleep(1000)
+                objSecond.GetStream.Write(Text.Encoding.ASCII.GetBytes("VERSION" & vbCr), 0, 8)
+                Thread.Sleep(500)
+                Assert.Contains("VERSION 1.0.0", Text.Encoding.ASCII.GetString(bytAnswer, 0, objSecond.GetStream.Read(bytAnswer, 0, 100)))
+            End Using
+            ' Once the hosts have left the control port, a data client is closed at once.
             Thread.Sleep(1000)
             Using objLate As New TcpClient("127.0.0.1", objTnc.Port + 1)
                 objLate.ReceiveTimeout = 5000

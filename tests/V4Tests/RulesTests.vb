@@ -64,6 +64,19 @@ Public Class RulesTests
     End Sub
 
     <Fact>
+    Public Sub IniValueWithAnEqualsSignSurvivesAReload()
+        ' V4 TNC.ini beside the running program, here the test host; it is removed afterwards.
+        Dim strIni As String = Path.Combine(Windows.Forms.Application.StartupPath, "V4 TNC.ini")
+        Assert.False(File.Exists(strIni))
+        Try
+            Call New IniFile().WriteString("Rules Test", "Macro", "CQ=K1ABC")
+            Assert.Equal("CQ=K1ABC", New IniFile().GetString("Rules Test", "Macro", ""))
+        Finally
+            File.Delete(strIni)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub CallSignsCompressAndCheck()
         Assert.Equal("AB1CDC", V4Globals.CompressSSID("ab1cd-12"))
         Assert.Equal("AB1CD-12", V4Globals.UnCompressSSID("AB1CDC"))

@@ -34,7 +34,7 @@ Public Class Station
         IniPath = Path.Combine(Folder, If(strProgram.Contains("Chat"), "V4 Chat.ini", "V4 TNC.ini"))
         If strIni <> "" Then File.WriteAllText(IniPath, strIni)
 
-        ' Basic Setup takes control ports up to 32767 only.
+        ' An even control port whose data port, the next one, is free too.
         Dim objRandom As New Random
         Do
             Port = 2 * objRandom.Next(5000, 16000)
