@@ -298,7 +298,7 @@ Partial Class V4Interface
         '
         'tmrPoll
         '
-        Me.tmrPoll.Interval = intNUMBERRECORDNOTIFICATIONS
+        Me.tmrPoll.Interval = 32
         '
         'lblCapture
         '
@@ -391,7 +391,7 @@ Partial Class V4Interface
         Me.mnuUseFilter.Location = New System.Drawing.Point(0, 0)
         Me.mnuUseFilter.Name = "mnuUseFilter"
         Me.mnuUseFilter.Size = New System.Drawing.Size(679, 27)
-        Me.mnuUseFilter.TabIndex = intNUMBERRECORDNOTIFICATIONS
+        Me.mnuUseFilter.TabIndex = 32
         Me.mnuUseFilter.Text = "Filter Out"
         '
         'HelpToolStripMenuItem
