@@ -531,7 +531,7 @@ Public Module V4Globals
         Dim bytPartial() As Byte
         ' Static keeps the last reported length between calls. Starting at -1 forces the first
         ' call to post a status; after that, a status is posted only when the length changes.
-        Static int2 As Integer = -1
+        Static intLastReportedLength As Integer = -1
         Dim objstatus As V4Globals.Status
 
         SyncLock objbytOBLock
@@ -547,13 +547,13 @@ Public Module V4Globals
 
         End SyncLock
 
-        If int2 <> bytOB.Length Then
+        If intLastReportedLength <> bytOB.Length Then
             With objstatus
                 .ControlName = "txtOBQueue"
                 .Text = "OB Queue: " & bytOB.Length.ToString
             End With
 
-            int2 = bytOB.Length
+            intLastReportedLength = bytOB.Length
             queTNCStatus.Enqueue(objstatus)
         End If
 

@@ -13,9 +13,9 @@ Partial Public Class V4Interface
     ''' If/ElseIf chains below. Status labels refresh only on every second tick.
     ''' </summary>
     Private Sub tmrPoll_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tmrPoll.Tick
-        Dim y As V4Globals.Status
+        Dim stcStatus As V4Globals.Status
         Dim bytSymbols(-1) As Byte
-        Dim bVal(-1) As Byte
+        Dim bytNewOB(-1) As Byte
         Dim intStart As Integer
         Dim bStatic As Boolean = False
 
@@ -60,12 +60,13 @@ Partial Public Class V4Interface
                         End If
                         If V4Globals.blnSendingCWID Then
                             mnuSendCWID.Enabled = True
-                            ' y is set field by field without New, so Status is a value type. Each
-                            ' Enqueue stores a copy, and fields not reassigned keep their values
-                            ' from the previous use of y. An empty Text hides the PTT latency box.
-                            y.ControlName = "PTTLatency"
-                            y.Text = ""
-                            queTNCStatus.Enqueue(y)
+                            ' stcStatus is set field by field without New, so Status is a value
+                            ' type. Each Enqueue stores a copy, and fields not reassigned keep
+                            ' their values from the previous use of stcStatus. An empty Text hides
+                            ' the PTT latency box.
+                            stcStatus.ControlName = "PTTLatency"
+                            stcStatus.Text = ""
+                            queTNCStatus.Enqueue(stcStatus)
                             V4Globals.blnSendingCWID = False
                         End If
                     End If
@@ -85,12 +86,12 @@ Partial Public Class V4Interface
                         Call RepeatStop()
                         blnAborting = False
                         If V4CB.Mode = "ARQ" Then
-                            y.ControlName = "PTTLatency"
-                            y.Text = ""
-                            queTNCStatus.Enqueue(y)
+                            stcStatus.ControlName = "PTTLatency"
+                            stcStatus.Text = ""
+                            queTNCStatus.Enqueue(stcStatus)
                             objV4Protocol.SetARQState(V4Globals.ARQState.IRSWaitLeader)
-                            y.ControlName = "MODE" : y.Text = "ARQ"
-                            queTNCStatus.Enqueue(y)
+                            stcStatus.ControlName = "MODE" : stcStatus.Text = "ARQ"
+                            queTNCStatus.Enqueue(stcStatus)
                             If V4CB.V4DebugLog Then
                                 LogStats()
                             End If
@@ -99,8 +100,8 @@ Partial Public Class V4Interface
                             ' The ARQ state is set again after ClearSession, so the session always
                             ' ends in IRSWaitLeader whatever ClearSession leaves behind.
                             objV4Protocol.SetARQState(V4Globals.ARQState.IRSWaitLeader)
-                            y.ControlName = "MODE" : y.Text = "ARQ"
-                            queTNCStatus.Enqueue(y)
+                            stcStatus.ControlName = "MODE" : stcStatus.Text = "ARQ"
+                            queTNCStatus.Enqueue(stcStatus)
                         Else
                             If V4CB.FECFullDuplex Then
                                 lblMode.Text = "V4 Mode: FEC FD"
@@ -109,8 +110,8 @@ Partial Public Class V4Interface
                             End If
                             objV4Protocol.SetCaptureState(V4Globals.CaptureState.WaitLeader)
                             objV4Protocol.SetPlaybackState(V4Globals.PlaybackState.Idle)
-                            y.ControlName = "MODE" : y.Text = "FEC"
-                            queTNCStatus.Enqueue(y)
+                            stcStatus.ControlName = "MODE" : stcStatus.Text = "FEC"
+                            queTNCStatus.Enqueue(stcStatus)
                             objV4Port.SendCommand("FAULT Abort...  Outbound buffer purged.")
                         End If
                     End If
@@ -133,8 +134,8 @@ Partial Public Class V4Interface
                         WriteDebug("ClearSession 7")
                         ClearSession()
                         objV4Protocol.SetARQState(V4Globals.ARQState.IRSWaitLeader)
-                        y.ControlName = "MODE" : y.Text = "ARQ"
-                        queTNCStatus.Enqueue(y)
+                        stcStatus.ControlName = "MODE" : stcStatus.Text = "ARQ"
+                        queTNCStatus.Enqueue(stcStatus)
                     End If
                     If blnDisConReqRcvd Then ' We timeout after our DISSCONNECTED message
                         bytOB = New Byte() {}
@@ -153,8 +154,8 @@ Partial Public Class V4Interface
                         bytOB = New Byte() {}
                         ClearSession()
                         objV4Protocol.SetARQState(V4Globals.ARQState.IRSWaitLeader)
-                        y.ControlName = "MODE" : y.Text = "ARQ"
-                        queTNCStatus.Enqueue(y)
+                        stcStatus.ControlName = "MODE" : stcStatus.Text = "ARQ"
+                        queTNCStatus.Enqueue(stcStatus)
                     End If
                     ' After an ARQ frame has played, this station becomes ISS and waits for the
                     ' reply. The repeat interval is shorter after an IDL frame.
@@ -268,11 +269,11 @@ Partial Public Class V4Interface
                         End If
                         WriteDebug("ClearSession 9")
                         ClearSession()
-                        y.ControlName = "MODE" : y.Text = "ARQ"
-                        queTNCStatus.Enqueue(y)
-                        y.ControlName = "PTTLatency"
-                        y.Text = ""
-                        queTNCStatus.Enqueue(y)
+                        stcStatus.ControlName = "MODE" : stcStatus.Text = "ARQ"
+                        queTNCStatus.Enqueue(stcStatus)
+                        stcStatus.ControlName = "PTTLatency"
+                        stcStatus.Text = ""
+                        queTNCStatus.Enqueue(stcStatus)
                     Else
                         objV4Port.SendCommand("FAULT Abort... Outbound buffer purged.")
                         If V4CB.FECFullDuplex = True Then
@@ -282,8 +283,8 @@ Partial Public Class V4Interface
                         End If
                         objV4Protocol.SetCaptureState(V4Globals.CaptureState.WaitLeader)
                         objV4Protocol.SetPlaybackState(V4Globals.PlaybackState.Idle)
-                        y.ControlName = "MODE" : y.Text = "FEC"
-                        queTNCStatus.Enqueue(y)
+                        stcStatus.ControlName = "MODE" : stcStatus.Text = "FEC"
+                        queTNCStatus.Enqueue(stcStatus)
                     End If
                 Else
                     ' The ElseIf order sets priority: abort, link timeout, CWID, next ARQ frame,
@@ -303,8 +304,8 @@ Partial Public Class V4Interface
                         End If
                         WriteDebug("ClearSession 3")
                         ClearSession()
-                        y.ControlName = "MODE" : y.Text = "ARQ"
-                        queTNCStatus.Enqueue(y)
+                        stcStatus.ControlName = "MODE" : stcStatus.Text = "ARQ"
+                        queTNCStatus.Enqueue(stcStatus)
                     ElseIf blnRequestCWID Then ' This is done separately because the transmitter may be busy computing data
                         mnuSendCWID.Enabled = False
                         objV4Protocol.SendCWID("de " & V4CB.MyCall)
@@ -318,8 +319,8 @@ Partial Public Class V4Interface
                                 ' been encoded for transmission.
                                 blnDisConFrameSent = True ' This is now on the air.
                                 If V4CB.V4DebugLog Then WriteDebug("[tmrPoll.Tick] Queue Disconnect request frame.")
-                                y.ControlName = "lblXmtFrame" : y.Text = "ARQ DISCON REQ" : y.BackColor = Color.Khaki
-                                queTNCStatus.Enqueue(y)
+                                stcStatus.ControlName = "lblXmtFrame" : stcStatus.Text = "ARQ DISCON REQ" : stcStatus.BackColor = Color.Khaki
+                                queTNCStatus.Enqueue(stcStatus)
                             End If
                             objV4Mod.Mod1Car4FSK47B(strWavDirectory & "\V4Test.wav", bytSymbols)
                         Else
@@ -359,11 +360,11 @@ Partial Public Class V4Interface
                                 If V4CB.AutoID And Not V4Session.Calling Then
                                     SyncLock objbytOBLock
                                         If V4CB.V4DebugLog Then WriteDebug("Auto ID: " & V4CB.MyCall)
-                                        bVal = V4Globals.GetBytes(V4CB.MyCall & ": ")
-                                        intStart = bVal.Length
-                                        ReDim Preserve bVal(bVal.Length + bytOB.Length - 1)
-                                        Array.Copy(bytOB, 0, bVal, intStart, bytOB.Length)
-                                        bytOB = bVal
+                                        bytNewOB = V4Globals.GetBytes(V4CB.MyCall & ": ")
+                                        intStart = bytNewOB.Length
+                                        ReDim Preserve bytNewOB(bytNewOB.Length + bytOB.Length - 1)
+                                        Array.Copy(bytOB, 0, bytNewOB, intStart, bytOB.Length)
+                                        bytOB = bytNewOB
                                     End SyncLock
                                 End If
                                 bytSymbols = objEncoder.EncodeOBqueueToSymbols()
@@ -431,8 +432,8 @@ Partial Public Class V4Interface
             ' been dequeued, so it is lost, and the rest wait for the next status tick.
             While queTNCStatus.Count > 0
                 Try
-                    y = queTNCStatus.Dequeue
-                    Select Case y.ControlName
+                    stcStatus = queTNCStatus.Dequeue
+                    Select Case stcStatus.ControlName
                         Case "V4_TNC.CLOSE"
                             ' The position is saved only while the window is visible and only for
                             ' non-negative coordinates.
@@ -450,11 +451,11 @@ Partial Public Class V4Interface
                             Me.Close()
 
                         Case "prgReceiveLevel"
-                            prgReceiveLevel.Value = y.Value
+                            prgReceiveLevel.Value = stcStatus.Value
 
                         Case "lblCaptureState"
-                            lblCaptureState.BackColor = y.BackColor
-                            lblCaptureState.Text = y.Text
+                            lblCaptureState.BackColor = stcStatus.BackColor
+                            lblCaptureState.Text = stcStatus.Text
                             If V4CB.Mode = "ARQ" Then
                                 Select Case enmARQState
                                     Case V4Globals.ARQState.IRSWaitLeader, V4Globals.ARQState.IRSSync
@@ -472,61 +473,61 @@ Partial Public Class V4Interface
                             End If
 
                         Case "lblPlaybackState"
-                            lblPlaybackState.BackColor = y.BackColor
-                            lblPlaybackState.Text = y.Text
+                            lblPlaybackState.BackColor = stcStatus.BackColor
+                            lblPlaybackState.Text = stcStatus.Text
 
                         Case "lblRcvFrame"
-                            lblRcvFrame.BackColor = y.BackColor
-                            lblRcvFrame.Text = y.Text
+                            lblRcvFrame.BackColor = stcStatus.BackColor
+                            lblRcvFrame.Text = stcStatus.Text
                             dttLastRCVFrameDisplay = Now
                             blnRcvFrameBlanked = False
 
                         Case "lblXmtFrame"
-                            lblXmtFrame.BackColor = y.BackColor
-                            lblXmtFrame.Text = y.Text
+                            lblXmtFrame.BackColor = stcStatus.BackColor
+                            lblXmtFrame.Text = stcStatus.Text
 
                         Case "lblOffset"
-                            lblOffset.Text = y.Text
+                            lblOffset.Text = stcStatus.Text
 
                         Case "lblTCP"
-                            lblTCP.BackColor = y.BackColor
+                            lblTCP.BackColor = stcStatus.BackColor
 
                             ' Non-numeric text is ignored. With Option Strict Off, numeric text
                             ' converts implicitly to the integer.
-                            If IsNumeric(y.Text) Then
-                                intOneMinuteThroughput = y.Text
+                            If IsNumeric(stcStatus.Text) Then
+                                intOneMinuteThroughput = stcStatus.Text
                             End If
 
                         Case "lblBusy"
-                            lblBusy.Text = y.Text
-                            lblBusy.BackColor = y.BackColor
+                            lblBusy.Text = stcStatus.Text
+                            lblBusy.BackColor = stcStatus.BackColor
 
                         Case "PTTLatency"
-                            txtPTTLatency.Text = y.Text
-                            txtPTTLatency.Visible = (y.Text <> "")
-                            If txtPTTLatency.Visible Then txtPTTLatency.BackColor = y.BackColor
+                            txtPTTLatency.Text = stcStatus.Text
+                            txtPTTLatency.Visible = (stcStatus.Text <> "")
+                            If txtPTTLatency.Visible Then txtPTTLatency.BackColor = stcStatus.BackColor
 
                         Case "Constellation"
                             DisplayConstellation()
 
                         Case "Squelch"
-                            nudSquelch.Value = y.Value
-                            V4CB.Squelch = y.Value
+                            nudSquelch.Value = stcStatus.Value
+                            V4CB.Squelch = stcStatus.Value
 
                         Case "lblScore"
-                            lblScore.Text = y.Text
+                            lblScore.Text = stcStatus.Text
 
                         Case "lblDisplay"
-                            lblDisplay.Text = y.Text
+                            lblDisplay.Text = stcStatus.Text
 
                         Case "MODE"
                             ' MODE text must be at least 3 characters and start with FEC or ARQ.
                             ' Shorter text throws and ends this pass through the queue, and other
                             ' prefixes change nothing.
-                            Select Case y.Text.Substring(0, 3)
+                            Select Case stcStatus.Text.Substring(0, 3)
 
                                 Case "FEC"
-                                    lblMode.Text = "V4 Mode: " & y.Text
+                                    lblMode.Text = "V4 Mode: " & stcStatus.Text
                                     lblState.Text = "Capture:"
                                     lblPlayback.Visible = True
                                     lblPlaybackState.Visible = True
@@ -550,10 +551,10 @@ Partial Public Class V4Interface
                             End Select
 
                         Case "txtOBQueue"
-                            txtOBQueue.Text = y.Text
+                            txtOBQueue.Text = stcStatus.Text
                             ' Only the text after the first colon is forwarded, trimmed. "Queue:
                             ' 120" sends "BUFFER 120". Without a colon, the whole text is sent.
-                            objV4Port.SendCommand("BUFFER " & y.Text.Substring(1 + y.Text.IndexOf(":")).Trim)
+                            objV4Port.SendCommand("BUFFER " & stcStatus.Text.Substring(1 + stcStatus.Text.IndexOf(":")).Trim)
                         Case Else
 
                     End Select

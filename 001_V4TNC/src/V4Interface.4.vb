@@ -121,10 +121,10 @@ Partial Public Class V4Interface
             ' first and older rows scroll down.
             Dim RectTop As Rectangle = New Rectangle(0, 0, bmpSpectrum.Width, bmpSpectrum.Height - intWaterfallRow)
             Dim RectBottom As Rectangle = New Rectangle(0, bmpSpectrum.Height - intWaterfallRow, bmpSpectrum.Width, intWaterfallRow)
-            Dim GGN As Graphics = Graphics.FromImage(CType(bmpNewSpectrum, Image))
-            GGN.DrawImage(CType(bmpSpectrum, Image), RectTop, 0, intWaterfallRow, bmpSpectrum.Width, bmpSpectrum.Height - intWaterfallRow, GraphicsUnit.Pixel)
-            GGN.DrawImage(CType(bmpSpectrum, Image), RectBottom, 0, 0, bmpSpectrum.Width, intWaterfallRow, GraphicsUnit.Pixel)
-            GGN.Dispose()
+            Dim graNewSpectrum As Graphics = Graphics.FromImage(CType(bmpNewSpectrum, Image))
+            graNewSpectrum.DrawImage(CType(bmpSpectrum, Image), RectTop, 0, intWaterfallRow, bmpSpectrum.Width, bmpSpectrum.Height - intWaterfallRow, GraphicsUnit.Pixel)
+            graNewSpectrum.DrawImage(CType(bmpSpectrum, Image), RectBottom, 0, 0, bmpSpectrum.Width, intWaterfallRow, GraphicsUnit.Pixel)
+            graNewSpectrum.Dispose()
             graFrequency.Dispose()
 
             graFrequency = Me.pnlWaterfall.CreateGraphics

@@ -1005,14 +1005,14 @@ Public Class V4Protocol
                     ReDim bytRcvBuf(bytIQSymbols.Length - 1)
                     intTrace = 2
 
-                    For V3varIC As Integer = 0 To bytIQSymbols.Length - 1
-                        intItrace = V3varIC
+                    For intSymbolIndex As Integer = 0 To bytIQSymbols.Length - 1
+                        intItrace = intSymbolIndex
                         ' A weighted mean of two bytes stays within 0 to 255, so the conversion
                         ' back to Byte cannot overflow. Distance is added once per I/Q pair, on
                         ' the odd index.
-                        bytRcvBuf(V3varIC) = dblAlpha * bytIQSymbols(V3varIC) + (1 - dblAlpha) * bytMEMARQSymbols(V3varIC)
-                        If V3varIC Mod 2 = 1 Then
-                            dblTrialDistanceTraveled += ComputeEucluidianDistance(bytRcvBuf(V3varIC - 1), bytRcvBuf(V3varIC))
+                        bytRcvBuf(intSymbolIndex) = dblAlpha * bytIQSymbols(intSymbolIndex) + (1 - dblAlpha) * bytMEMARQSymbols(intSymbolIndex)
+                        If intSymbolIndex Mod 2 = 1 Then
+                            dblTrialDistanceTraveled += ComputeEucluidianDistance(bytRcvBuf(intSymbolIndex - 1), bytRcvBuf(intSymbolIndex))
 
                         End If
                     Next
