@@ -20,7 +20,7 @@ Partial Class V4Interface
     Friend WithEvents ToolTip1 As System.Windows.Forms.ToolTip
     Friend WithEvents tmrStartup As System.Windows.Forms.Timer
     Friend WithEvents Label8 As System.Windows.Forms.Label
-    Friend WithEvents mnuUseFilter As System.Windows.Forms.MenuStrip
+    Friend WithEvents mnuMain As System.Windows.Forms.MenuStrip
     Friend WithEvents HelpToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents HideToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents ContentsToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem

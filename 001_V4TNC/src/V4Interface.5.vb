@@ -696,30 +696,30 @@ Partial Public Class V4Interface
 
     Private Sub PlayWhiteNoiseToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles PlayWhiteNoiseToolStripMenuItem.Click
         ' The array holds 1025 samples, indexes 0 to 1024.
-        Dim sngOutput(1024) As Double
-        Dim lngSample As Integer
-        Dim sngMean As Double
-        Dim sngMax As Double
-        Dim sngMin As Double
+        Dim dblOutput(1024) As Double
+        Dim intSample As Integer
+        Dim dblMean As Double
+        Dim dblMax As Double
+        Dim dblMin As Double
 
         Dim objChan As New Channel
         Dim objWave As New WaveTools
 
-        For lngSample = 0 To sngOutput.Length - 1
+        For intSample = 0 To dblOutput.Length - 1
             ' The sine repeats every 12 samples. At the 12000 Hz rate used when writing, that is a
             ' 1000 Hz tone under the noise.
-            sngOutput(lngSample) = objChan.GenNoise(1) + Math.Sin(((lngSample * 2) * 3.14159) / 12)
+            dblOutput(intSample) = objChan.GenNoise(1) + Math.Sin(((intSample * 2) * 3.14159) / 12)
 
-            ' sngMax and sngMin start at 0, so sngMax is never below 0 and sngMin never above 0.
-            If sngOutput(lngSample) > sngMax Then sngMax = sngOutput(lngSample)
-            If sngOutput(lngSample) < sngMin Then sngMin = sngOutput(lngSample)
+            ' dblMax and dblMin start at 0, so dblMax is never below 0 and dblMin never above 0.
+            If dblOutput(intSample) > dblMax Then dblMax = dblOutput(intSample)
+            If dblOutput(intSample) < dblMin Then dblMin = dblOutput(intSample)
 
-            sngMean += sngOutput(lngSample)
+            dblMean += dblOutput(intSample)
         Next
 
-        sngMean /= sngOutput.Length
+        dblMean /= dblOutput.Length
 
-        objWave.WriteFloatingRIFF(strWavDirectory & "Noise.wav", 12000, 16, sngOutput)
+        objWave.WriteFloatingRIFF(strWavDirectory & "Noise.wav", 12000, 16, dblOutput)
 
     End Sub
 

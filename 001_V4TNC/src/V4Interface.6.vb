@@ -34,12 +34,12 @@ Partial Public Class V4Interface
 
         ' Conduct FFT on newest window
 
-        Dim dblRefPower As Double
         Dim dblMaxPower As Double
+        Dim dblMinPower As Double
 
         ' Start at sample 0
-        dblRefPower = 0.0000000001
-        dblMaxPower = 10000000000.0
+        dblMaxPower = 0.0000000001
+        dblMinPower = 10000000000.0
 
         Try
             ' Only every fourth sample is kept, and intIndex is Static, so a 2048-point window
@@ -80,18 +80,18 @@ Partial Public Class V4Interface
                 ' Plots bins 140 to 379 only. Power is re² + im², smoothed as 60% new plus 40% of
                 ' the previous frame.
                 dblFFTPoint(intCurrentPoint) = 0.6 * (dblReal(intCurrentPoint + 140) ^ 2 + dblImaginary(intCurrentPoint + 140) ^ 2) + 0.4 * dblFFTPoint(intCurrentPoint)
-                ' Despite the names, dblRefPower ends as the largest smoothed power and
-                ' dblMaxPower as the smallest. The seeds 1e-10 and 1e10 are always overtaken.
-                dblRefPower = System.Math.Max(dblRefPower, dblFFTPoint(intCurrentPoint))
-                dblMaxPower = System.Math.Min(dblMaxPower, dblFFTPoint(intCurrentPoint))
+                ' dblMaxPower ends as the largest smoothed power and dblMinPower as the
+                ' smallest. The seeds 1e-10 and 1e10 are always overtaken.
+                dblMaxPower = System.Math.Max(dblMaxPower, dblFFTPoint(intCurrentPoint))
+                dblMinPower = System.Math.Min(dblMinPower, dblFFTPoint(intCurrentPoint))
             Next
             ' A spread wider than 40 dB (ratio below 1e-4) lets the reference follow the peak,
             ' falling by 10% per frame once the peak drops. Otherwise it is raised so the weakest
             ' point sits at the bottom of the 40 dB range.
-            If dblMaxPower / dblRefPower < 0.0001 Then          'for non-linear relation between linear and log scale (i.e: db)
-                dblMinReferenceLevel = System.Math.Max(dblRefPower, dblMinReferenceLevel * 0.9) 'here the level tops and slowly falls down (provides AGC capability)
+            If dblMinPower / dblMaxPower < 0.0001 Then          'for non-linear relation between linear and log scale (i.e: db)
+                dblMinReferenceLevel = System.Math.Max(dblMaxPower, dblMinReferenceLevel * 0.9) 'here the level tops and slowly falls down (provides AGC capability)
             Else
-                dblMinReferenceLevel = System.Math.Max(10000 * dblMaxPower, dblRefPower)
+                dblMinReferenceLevel = System.Math.Max(10000 * dblMinPower, dblMaxPower)
             End If
 
             ' The image is stretched rather than autosized, so its borders can be

@@ -40,7 +40,7 @@ Partial Class V4Interface
         Me.lblRcvFrame = New System.Windows.Forms.Label()
         Me.lblMode = New System.Windows.Forms.Label()
         Me.tmrStartup = New System.Windows.Forms.Timer(Me.components)
-        Me.mnuUseFilter = New System.Windows.Forms.MenuStrip()
+        Me.mnuMain = New System.Windows.Forms.MenuStrip()
         Me.HelpToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.ContentsToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
         Me.AboutToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem()
@@ -65,7 +65,7 @@ Partial Class V4Interface
         Me.Ipdaemon1 = New nsoftware.IPWorks.Ipdaemon(Me.components)
         Me.grpReceive.SuspendLayout()
         CType(Me.nudSquelch, System.ComponentModel.ISupportInitialize).BeginInit()
-        Me.mnuUseFilter.SuspendLayout()
+        Me.mnuMain.SuspendLayout()
         Me.grpStatus.SuspendLayout()
         Me.SuspendLayout()
         '
@@ -384,15 +384,15 @@ Partial Class V4Interface
         '
         Me.tmrStartup.Interval = 1000
         '
-        'mnuUseFilter
+        'mnuMain
         '
-        Me.mnuUseFilter.Font = New System.Drawing.Font("Segoe UI", 9.75!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
-        Me.mnuUseFilter.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.HelpToolStripMenuItem, Me.HideToolStripMenuItem, Me.TestToolStripMenuItem, Me.mnuSendCWID, Me.txtPTTLatency, Me.txtOBQueue, Me.mnuFilter})
-        Me.mnuUseFilter.Location = New System.Drawing.Point(0, 0)
-        Me.mnuUseFilter.Name = "mnuUseFilter"
-        Me.mnuUseFilter.Size = New System.Drawing.Size(679, 27)
-        Me.mnuUseFilter.TabIndex = 32
-        Me.mnuUseFilter.Text = "Filter Out"
+        Me.mnuMain.Font = New System.Drawing.Font("Segoe UI", 9.75!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
+        Me.mnuMain.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.HelpToolStripMenuItem, Me.HideToolStripMenuItem, Me.TestToolStripMenuItem, Me.mnuSendCWID, Me.txtPTTLatency, Me.txtOBQueue, Me.mnuFilter})
+        Me.mnuMain.Location = New System.Drawing.Point(0, 0)
+        Me.mnuMain.Name = "mnuMain"
+        Me.mnuMain.Size = New System.Drawing.Size(679, 27)
+        Me.mnuMain.TabIndex = 32
+        Me.mnuMain.Text = "Filter Out"
         '
         'HelpToolStripMenuItem
         '
@@ -573,7 +573,7 @@ Partial Class V4Interface
         Me.ControlBox = False
         Me.Controls.Add(Me.grpStatus)
         Me.Controls.Add(Me.grpReceive)
-        Me.Controls.Add(Me.mnuUseFilter)
+        Me.Controls.Add(Me.mnuMain)
         Me.Font = New System.Drawing.Font("Microsoft Sans Serif", 8.25!, System.Drawing.FontStyle.Regular, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
         Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
         Me.MaximizeBox = False
@@ -584,8 +584,8 @@ Partial Class V4Interface
         Me.grpReceive.ResumeLayout(False)
         Me.grpReceive.PerformLayout()
         CType(Me.nudSquelch, System.ComponentModel.ISupportInitialize).EndInit()
-        Me.mnuUseFilter.ResumeLayout(False)
-        Me.mnuUseFilter.PerformLayout()
+        Me.mnuMain.ResumeLayout(False)
+        Me.mnuMain.PerformLayout()
         Me.grpStatus.ResumeLayout(False)
         Me.grpStatus.PerformLayout()
         Me.ResumeLayout(False)

@@ -83,8 +83,8 @@ Public Class V4Protocol
     ''' <summary>
     ''' Re-raised so this class's own handler forwards decoded data to the host port.
     ''' </summary>
-    Private Sub OnV4ReceivedData(ByVal blnData() As Byte) Handles objEncodeDecode.V4ReceivedData
-        RaiseEvent V4ReceivedData(blnData)
+    Private Sub OnV4ReceivedData(ByVal bytData() As Byte) Handles objEncodeDecode.V4ReceivedData
+        RaiseEvent V4ReceivedData(bytData)
     End Sub
     Public Sub SendCWID(ByVal strID As String)
         ' This flag stops BUSY reports in ProcessNewCapturedData while the ID is sent.
@@ -123,7 +123,7 @@ Public Class V4Protocol
     ''' </summary>
     Public Sub ProcessNewCapturedData(ByRef dblSamples() As Double)
 
-        Dim lngSamplePtr As Integer
+        Dim intSampleIndex As Integer
         Dim dblPostFiltered() As Double
         Dim intSamples As Integer
         If V4Globals.V4CB.UseFilter Then
@@ -140,12 +140,12 @@ Public Class V4Protocol
         'Each of these pointers will rotate so that the end of dblSamplesInProcess is space IN+1 or 0.  Update pointers with  If IN >= dblSamplesInProcess.Length then IN=0
 
 
-        For lngSamplePtr = 0 To intSamples - 1
-            dblSamplesInProcess(intPtrNextSample) = dblPostFiltered(lngSamplePtr)
+        For intSampleIndex = 0 To intSamples - 1
+            dblSamplesInProcess(intPtrNextSample) = dblPostFiltered(intSampleIndex)
             intPtrNextSample += 1
             If intPtrNextSample >= dblSamplesInProcess.Length Then intPtrNextSample = 0
 
-        Next lngSamplePtr
+        Next intSampleIndex
 
         ' Counts samples waiting between the search pointer and the write pointer. Equal pointers
         ' count as the full 8192-sample buffer, not as zero. With search at 8000 and write at
@@ -1517,10 +1517,10 @@ Public Class V4Protocol
     End Function
 
     Private Function ComputeEucluidianDistance(ByVal bytI As Byte, ByVal bytQ As Byte) As Double
-        Dim intDeltaX, intDeltaQ As Double
-        If bytI <= 128 Then intDeltaX = (bytI - 28) ^ 2 Else intDeltaX = (228 - bytI) ^ 2
-        If bytQ <= 128 Then intDeltaQ = (bytQ - 28) ^ 2 Else intDeltaQ = (228 - bytQ) ^ 2
-        Return Math.Sqrt(intDeltaQ + intDeltaX)
+        Dim dblDeltaI, dblDeltaQ As Double
+        If bytI <= 128 Then dblDeltaI = (bytI - 28) ^ 2 Else dblDeltaI = (228 - bytI) ^ 2
+        If bytQ <= 128 Then dblDeltaQ = (bytQ - 28) ^ 2 Else dblDeltaQ = (228 - bytQ) ^ 2
+        Return Math.Sqrt(dblDeltaQ + dblDeltaI)
     End Function
     Private Function ComputeFrameAdjust(ByVal dblFreq() As Double, ByVal dblFreqLate() As Double) As Integer
         'The max time adjust for a given frame is +- 1 symbol period
