@@ -6,9 +6,7 @@ Public Class About
     ''' </summary>
     Private Sub About_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' Set the title of the form.
-        Dim ApplicationTitle As String
-        ApplicationTitle = Application.ProductName
-        Me.Text = "About " & ApplicationTitle
+        Me.Text = "About " & Application.ProductName
         ' Define version
         Me.lblVersion.Text = "Version: " & Application.ProductVersion
         Me.lblDescription.Text = "V4 TNC is a utility program that Implements a 'virtual TNC' for the V4 sound card protocol. It supports other applications such as V4 Chat that implement keyboard radio clients."

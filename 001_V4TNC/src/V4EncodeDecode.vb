@@ -40,8 +40,6 @@ Public Class V4EncodeDecode
         Dim intSectorLength As Integer
         Dim bytSectorDataCol() As Byte
 
-        Static IntCurrSector As Integer = -1
-
         DequeueOutboundPending()
 
         SyncLock objbytOBLock 'Critical region...lock it down
@@ -177,12 +175,12 @@ Public Class V4EncodeDecode
             Select Case i Mod 8
                 Case 0
                     ' Inputs must be 7-bit. Eight characters become seven bytes, so 16 become 14.
-                    bytAccum = CByte(bytData(i) << 1)
+                    bytAccum = bytData(i) << 1
                 Case 1, 2, 3, 4, 5, 6
-                    bytAccum += CByte(bytData(i) >> (7 - i Mod 8))
+                    bytAccum += bytData(i) >> (7 - i Mod 8)
                     Outbytes(intOffset) = bytAccum
                     intOffset += 1
-                    bytAccum = CByte(bytData(i) << (i Mod 8 + 1))
+                    bytAccum = bytData(i) << (i Mod 8 + 1)
                 Case 7
                     bytAccum += bytData(i) And &H7F
                     Outbytes(intOffset) = bytAccum

@@ -221,10 +221,7 @@ Partial Public Class V4Interface
       Return False
     End If
 
-    Dim stsPlayStatus As Status
     Dim dscBuffer As BufferDescription
-
-    stsPlayStatus = New Status
 
     Try
 

@@ -17,7 +17,6 @@ Partial Public Class V4Interface
         Dim bytSymbols(-1) As Byte
         Dim bytNewOB(-1) As Byte
         Dim intStart As Integer
-        Dim bStatic As Boolean = False
 
         ' This runs before the Try and before the closing check, so the window state follows
         ' V4CB.Visible even on a tick that exits early.

@@ -71,7 +71,6 @@ Partial Public Class V4Interface
             objFFT.FourierTransform(2048, dblSampleBuffer, dblImagSamples, dblRealBuckets, dblImagBuckets, False)
 
             'Convert complex values to power and average them
-            Dim objDemodulator As New V4Demod
             dblMeanScale = 0
             For intIndex As Integer = 0 To dblMeanSpectrum.Length - 1
                 ' Only bins 140 to 379 are shown, one per column. At 5.859375 Hz per bin that is
@@ -121,15 +120,15 @@ Partial Public Class V4Interface
             ' first and older rows scroll down.
             Dim RectTop As Rectangle = New Rectangle(0, 0, bmpSpectrum.Width, bmpSpectrum.Height - intWaterfallRow)
             Dim RectBottom As Rectangle = New Rectangle(0, bmpSpectrum.Height - intWaterfallRow, bmpSpectrum.Width, intWaterfallRow)
-            Dim graNewSpectrum As Graphics = Graphics.FromImage(CType(bmpNewSpectrum, Image))
-            graNewSpectrum.DrawImage(CType(bmpSpectrum, Image), RectTop, 0, intWaterfallRow, bmpSpectrum.Width, bmpSpectrum.Height - intWaterfallRow, GraphicsUnit.Pixel)
-            graNewSpectrum.DrawImage(CType(bmpSpectrum, Image), RectBottom, 0, 0, bmpSpectrum.Width, intWaterfallRow, GraphicsUnit.Pixel)
+            Dim graNewSpectrum As Graphics = Graphics.FromImage(bmpNewSpectrum)
+            graNewSpectrum.DrawImage(bmpSpectrum, RectTop, 0, intWaterfallRow, bmpSpectrum.Width, bmpSpectrum.Height - intWaterfallRow, GraphicsUnit.Pixel)
+            graNewSpectrum.DrawImage(bmpSpectrum, RectBottom, 0, 0, bmpSpectrum.Width, intWaterfallRow, GraphicsUnit.Pixel)
             graNewSpectrum.Dispose()
             graFrequency.Dispose()
 
             graFrequency = Me.pnlWaterfall.CreateGraphics
 
-            graFrequency.DrawImage(CType(bmpNewSpectrum, Image), 0, 0)
+            graFrequency.DrawImage(bmpNewSpectrum, 0, 0)
 
             ' Rows are filled upward and wrap from 0 to the bottom, matching the split copy above.
             intWaterfallRow -= 1           'Move the next row index up a row in bitmap
@@ -157,11 +156,9 @@ Partial Public Class V4Interface
         ' (Size - 2) \ 2.
         intRow = (Me.bmpConstellation.Height - 1) \ 2
         intCol = (Me.bmpConstellation.Width - 1) \ 2
-        Static intCallID As Integer = 0
 
         If blnClear Then
             bmpConstellation = New Bitmap(128, 128)
-            intCallID = 0
             For intX = 0 To bmpConstellation.Width - 1
                 For intY = 0 To bmpConstellation.Height - 1
                     'Default IQ constellation: RED dot and lines for the Center
@@ -197,7 +194,7 @@ Partial Public Class V4Interface
             graConstellation = Me.pnlConstellation.CreateGraphics
 
             graConstellation.Clear(Color.Black)
-            graConstellation.DrawImage(CType(bmpConstellation, Image), 0, 0)     'Draw the updated bitmap
+            graConstellation.DrawImage(bmpConstellation, 0, 0)     'Draw the updated bitmap
         Catch
             V4Logs.Exception("[DisplayConstellation]  Err: " & Err.Description)
         End Try

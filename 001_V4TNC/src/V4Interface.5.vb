@@ -25,7 +25,6 @@ Partial Public Class V4Interface
             StartCodec = False
 
             Dim device As DeviceInformation ' DirectSound devices and drivers
-            device = New DeviceInformation
 
             Try
                 cllPlaybackDevices = Nothing
@@ -84,9 +83,9 @@ Partial Public Class V4Interface
                         ' ------ Set up the Capture device to capture at 48000 samples/sec
                         stcSCFormat.SamplesPerSecond = 48000
                         '  ------- and place it into mono
-                        stcSCFormat.Channels = CShort(1)
+                        stcSCFormat.Channels = 1
                         ' ------- and to 16 bits per sample
-                        stcSCFormat.BitsPerSample = CShort(16)
+                        stcSCFormat.BitsPerSample = 16
                         '  ------- Set up the other format stuctures to account
                         '  ------- For 16 bit format
                         stcSCFormat.BlockAlign = CShort(stcSCFormat.Channels * (stcSCFormat.BitsPerSample / 8))
@@ -191,8 +190,6 @@ Partial Public Class V4Interface
 
 #Region "Function StopCodec"
     Public Function StopCodec(ByRef strFault As String) As Boolean
-        Dim PrevBackcolor As Color
-
         SyncLock objCodecLock
             Try
                 If V4Globals.V4CB.V4DebugLog Then V4Logs.WriteDebug("[StopCodec] Stop thrNotify with blnSCCapturing = False")

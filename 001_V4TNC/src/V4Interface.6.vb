@@ -30,8 +30,6 @@ Partial Public Class V4Interface
         Static Dim dblFFTPoint(0 To 239) As Double                  ' Array for our reduced dataset of points to plot
         Static Dim intPreviousFFTPoint(0 To 239) As Integer         ' Array for our previously plotted points (to blank)
 
-        Dim V4CIC As V4Demod
-
         ' Conduct FFT on newest window
 
         Dim dblMaxPower As Double
@@ -72,8 +70,6 @@ Partial Public Class V4Interface
             ' dblImaginarySample is never written, so the transform always gets a purely real
             ' input.
             FFTEngine.FourierTransform(2048, dblCurrentSample, dblImaginarySample, dblReal, dblImaginary, False)
-
-            V4CIC = New V4Demod
 
             ' Smooth the power of each point and track the range of the data
             For intCurrentPoint = 0 To dblFFTPoint.Length - 1

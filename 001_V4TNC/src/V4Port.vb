@@ -23,7 +23,6 @@ Public Class V4Port
     Dim strTCPControlConnectionID As String = ""
     Dim strTCPDataConnectionID As String = ""
     Dim objVirtualTNC As V4Interface
-    Dim intRand As Integer                                  ' temp var
     Dim blnLoginComplete As Boolean = False
 
 #End Region
@@ -108,11 +107,10 @@ Public Class V4Port
     Private Sub objTCPData_OnConnected(ByVal sender As Object, ByVal e As nsoftware.IPWorks.IpdaemonConnectedEventArgs) Handles objTCPData.OnConnected
 
         ' One data connection at a time; a newer one replaces the older.
-        If Not (strTCPDataConnectionID) = "" Then objTCPData.Disconnect(strTCPDataConnectionID)
+        If Not strTCPDataConnectionID = "" Then objTCPData.Disconnect(strTCPDataConnectionID)
         strTCPDataConnectionID = e.ConnectionId
         ' Goes out on the control connection, since SendCommand uses the control connection ID.
         SendCommand("CMD")
-        Dim objStatus As New Status
 
     End Sub
 
@@ -527,7 +525,7 @@ Public Class V4Port
                     ' With VOX on, the leader is longer and the minimum receive-to-transmit delay
                     ' shrinks by 21.333 per extension unit, rounded by CInt; an extension of 3
                     ' takes 64 off.
-                    intMinRtoTDelay = CInt((intMinRtoTDelayNoVox) - (21.333 * intLeaderExtension))
+                    intMinRtoTDelay = CInt(intMinRtoTDelayNoVox - 21.333 * intLeaderExtension)
                 ElseIf strOperand = "FALSE" Then
                     V4CB.VOX = False
                     intLeaderLength = intBaseLeaderLength
@@ -553,8 +551,6 @@ Public Class V4Port
     ''' rethrown.
     ''' </summary>
     Public Sub SendCommand(ByVal strText As String)
-
-        Dim dtmNow As DateTime = Now
 
         If Not strTCPControlConnectionID = "" Then
             Try

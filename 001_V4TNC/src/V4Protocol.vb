@@ -540,13 +540,13 @@ Public Class V4Protocol
                 dblTotalSN /= intTotalSN
                 ' Score = 100 - 2 × average distance, floored at 0. An average of 10 gives 80; an
                 ' average of 50 or more gives 0.
-                intLastScore = Math.Max(0, CInt(100 - (2 * dblTotalDistance / intTotalSN))).ToString
+                intLastScore = Math.Max(0, CInt(100 - (2 * dblTotalDistance / intTotalSN)))
                 V4Globals.V4Session.ScoreSum += intLastScore
                 Dim intSN As Integer = Math.Round(dblTotalSN)
                 V4Globals.V4Session.SNSum += intSN
                 V4Globals.V4Session.SNCounts += 1
 
-                objStatus.Text = "Score:" & intLastScore.ToString.PadRight((5)) & "S/N dB:" & intSN.ToString
+                objStatus.Text = "Score:" & intLastScore.ToString.PadRight(5) & "S/N dB:" & intSN.ToString
                 If V4Globals.V4CB.V4DebugLog Then V4Logs.WriteDebug("Frame Decode: Score=" & intLastScore.ToString & "; S/N dB=" & intSN.ToString & ";  Accumulated Frame Adjust=" & intTotalFrameAdjust.ToString)
                 Debug.WriteLine("Frame Decode: Score=" & intLastScore.ToString & "; S/N dB=" & intSN.ToString & ";  Accumulated Frame Adjust=" & intTotalFrameAdjust.ToString)
                 V4Globals.V4Session.AccumlatedFrameAdjust += intTotalFrameAdjust
@@ -585,11 +585,10 @@ Public Class V4Protocol
 
         ElseIf V4Globals.V4Session.Calling And V4Globals.enmARQState = V4Globals.ARQState.ISSSync And Not V4Globals.V4Session.TargetCQ Then
             If V4Globals.V4Session.RoundTripDelay = 0 Then
-                Dim dttRTD As Date = Now
                 ' Round trip is measured once per session, from PTT release. Only values from 201
                 ' to 1999 ms are used, and the ARQ spacing becomes that value plus 500, so 800 ms
                 ' gives 1300.
-                Dim intMsec As Integer = dttRTD.Subtract(V4Globals.dttPTTRelease).TotalMilliseconds
+                Dim intMsec As Integer = Now.Subtract(V4Globals.dttPTTRelease).TotalMilliseconds
                 If intMsec > 200 And intMsec < 2000 Then
                     V4Globals.V4Session.RoundTripDelay = intMsec
                     V4Globals.intARQSpacing = intMsec + 500
@@ -620,8 +619,7 @@ Public Class V4Protocol
 
         ElseIf V4Globals.enmARQState = V4Globals.ARQState.ISSSync And V4Globals.V4Session.Connected Then
             If V4Globals.V4Session.RoundTripDelay = 0 Then
-                Dim dttRTD As Date = Now
-                Dim intMsec As Integer = dttRTD.Subtract(V4Globals.dttPTTRelease).TotalMilliseconds
+                Dim intMsec As Integer = Now.Subtract(V4Globals.dttPTTRelease).TotalMilliseconds
                 If intMsec > 200 And intMsec < 2000 Then
                     V4Globals.V4Session.RoundTripDelay = intMsec
                     V4Globals.intARQSpacing = intMsec + 500
@@ -863,7 +861,7 @@ Public Class V4Protocol
         objStatus.ControlName = "lblRcvFrame"
 
         If bytDecodedSymbols(bytDecodedSymbols.Length - 1) = bytCRC8 Then 'Deliver the data...
-            ReDim Preserve bytDecodedSymbols(bytDecodedSymbols.Length - (2))
+            ReDim Preserve bytDecodedSymbols(bytDecodedSymbols.Length - 2)
             Dim bytOutPutString() As Byte
             ' With Encoding 7 the payload is unpacked by UnPackBytesTo7BitASCII before delivery.
             If V4Globals.V4CB.Encoding = 7 Then
@@ -916,7 +914,7 @@ Public Class V4Protocol
 
         Else
             'Decoded but CRC failed on the data portion of the frame. 
-            ReDim Preserve bytDecodedSymbols(bytDecodedSymbols.Length - (2))
+            ReDim Preserve bytDecodedSymbols(bytDecodedSymbols.Length - 2)
             Dim bytOutPutString() As Byte
 
             If V4Globals.V4CB.Encoding = 7 Then
@@ -973,7 +971,7 @@ Public Class V4Protocol
         ' GenCRC8. With N = 20 the CRC is at index 18, the compare is at index 17, and 17 payload
         ' bytes are kept.
         bytCRC8 = bytDecodedSymbols(bytDecodedSymbols.Length - 2)
-        ReDim Preserve bytDecodedSymbols(bytDecodedSymbols.Length - (3))
+        ReDim Preserve bytDecodedSymbols(bytDecodedSymbols.Length - 3)
 
         'Test CRC and handle retransmits
         V4Globals.GenCRC8(bytDecodedSymbols)
@@ -1063,7 +1061,7 @@ Public Class V4Protocol
         End If 'CRC Check
 
         If blnMEMARQSucess Then
-            ReDim Preserve bytDecodedSymbols(bytDecodedSymbols.Length - (2))
+            ReDim Preserve bytDecodedSymbols(bytDecodedSymbols.Length - 2)
             Dim bytOutPutString() As Byte
             If V4Globals.V4CB.Encoding = 7 Then
                 bytOutPutString = objEncodeDecode.UnPackBytesTo7BitASCII(bytDecodedSymbols)
@@ -1244,7 +1242,7 @@ Public Class V4Protocol
 
         Else
             'Decoded but CRC failed on the data portion of the frame. 
-            ReDim Preserve bytDecodedSymbols(bytDecodedSymbols.Length - (2))
+            ReDim Preserve bytDecodedSymbols(bytDecodedSymbols.Length - 2)
             Dim bytOutPutString() As Byte
             If V4Globals.V4CB.Encoding = 7 Then
                 bytOutPutString = objEncodeDecode.UnPackBytesTo7BitASCII(bytDecodedSymbols)

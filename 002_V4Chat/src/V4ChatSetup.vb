@@ -129,7 +129,6 @@ Public Class V4ChatSetup
         Dim frmRadio As Radio = New Radio
         ' The shared objRadio is replaced only when the radio dialog returns OK.
         If frmRadio.ShowDialog = Windows.Forms.DialogResult.OK Then
-            objRadio = Nothing
             objRadio = New Radio
 
         End If
