@@ -75,7 +75,7 @@ Public Class V4EncodeDecode
             ' Keeps the unpacked frame, so the copy holds the plain characters.
             Array.Copy(bytSectorCol, 0, bytOBFrameInProcess, 0, bytSectorCol.Length)
             ' bytOBFrameInProcess must hold at least 17 entries.
-            bytOBFrameInProcess(16) = 6 'EOF indicator...temporary
+            bytOBFrameInProcess(intSectorLength) = 6 'EOF indicator...temporary
 
             'Encode now from ascii to codeword
 

@@ -35,7 +35,7 @@ Partial Public Class V4Interface
         objNotificationEvent = Nothing
         objPlayback = Nothing
         ' The bound is the upper index, so this array has 33 entries.
-        stcPositionNotify = New BufferPositionNotify(32) {}
+        stcPositionNotify = New BufferPositionNotify(intNUMBERRECORDNOTIFICATIONS) {}
         strTextToSend = ""
         strModePriorToTest = "ARQ"
         thrNotify = Nothing
